@@ -26,20 +26,17 @@ Module JoinTableProc
         End If
         Dim rowJoin As DataRow
         Dim dtv1 As DataView
-        Dim ix, ix2, input_cnt, output_cnt, rcond_flag, field_chk, r_count As Integer
+        Dim ix, ix2, input_cnt, field_chk, r_count As Integer
         Dim pkey(0) As DataColumn
         Dim dtv0 As DataView    '列選択/ソート用
-        dtv0 = New DataView
 
         ' DefaultView applies whatever filter or sort is already set on it.
         If Trim(_cond) <> "" Or Trim(_sort) <> "" Then
-            Dim _OrgView As DataView
-            _OrgView = New DataView( _
+            dtv0 = New DataView( _
                 _orgtable _
                 , _cond _
                 , _sort _
                 , DataViewRowState.CurrentRows)
-            dtv0 = _OrgView
         Else
             dtv0 = _orgtable.DefaultView
         End If
@@ -94,13 +91,11 @@ Module JoinTableProc
                 If Trim(_rcond) <> "" Then
                     r_cond = r_cond & " AND " & _rcond
                 End If
-                Dim _joinView As DataView
-                _joinView = New DataView( _
+                dtv1 = New DataView( _
                     _joinTable _
                     , r_cond _
                     , _rsort _
                     , DataViewRowState.CurrentRows)
-                dtv1 = _joinView
                 r_count = dtv1.Count
             End If
             ' And binds tighter than Or. Key lookup passes exactly once, while view mode passes
@@ -147,7 +142,7 @@ Module JoinTableProc
     Public Sub JoinTableRowDeleting( _
       ByVal sender As Object, ByVal e As System.Data.DataRowChangeEventArgs _
    )
-        Dim ix, ix2 As Integer
+        Dim ix As Integer
         Dim new_table_name As Object = sender.TableName & "_Delete"
         Dim _WorkDataSet As DataSet = sender.DataSet   '内容は DataSet
         Dim t1 As Boolean = False
@@ -226,7 +221,6 @@ Module JoinTableProc
         Next
 
         Dim dt As DataTable
-        Dim dt_delete As DataTable
         Dim dt_delete_exist As Boolean = False
         Dim delete_field As String
         delete_field = _table.TableName & "_Delete"

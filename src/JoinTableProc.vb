@@ -143,19 +143,19 @@ Module JoinTableProc
       ByVal sender As Object, ByVal e As System.Data.DataRowChangeEventArgs _
    )
         Dim ix As Integer
-        Dim new_table_name As Object = sender.TableName & "_Delete"
+        Dim new_table_name As String = sender.TableName & "_Delete"
         Dim _WorkDataSet As DataSet = sender.DataSet   '内容は DataSet
-        Dim t1 As Boolean = False
+        Dim dt_delete_exist As Boolean = False
         Dim dt1 As DataTable
         For Each dt1 In _WorkDataSet.Tables
             If dt1.TableName = new_table_name Then
-                t1 = True
+                dt_delete_exist = True
                 Exit For
             End If
         Next
         Dim new_table As DataTable
         Dim new_row As DataRow
-        If t1 = False Then
+        If dt_delete_exist = False Then
             new_table = _WorkDataSet.Tables.Add(new_table_name)
             For ix = 0 To sender.Columns.Count - 1
                 new_table.Columns.Add(sender.Columns(ix).ColumnName, sender.Columns(ix).DataType)
@@ -222,21 +222,21 @@ Module JoinTableProc
 
         Dim dt As DataTable
         Dim dt_delete_exist As Boolean = False
-        Dim delete_field As String
-        delete_field = _table.TableName & "_Delete"
+        Dim delete_table_name As String
+        delete_table_name = _table.TableName & "_Delete"
 
         '行削除が有った場合対応する行を削除し行削除テーブルをクリアー
         For Each dt In _table.DataSet.Tables
-            If dt.TableName = delete_field Then
+            If dt.TableName = delete_table_name Then
                 dt_delete_exist = True
                 Exit For
             End If
         Next
         If dt_delete_exist Then
-            If _table.DataSet.Tables(delete_field).Rows.Count > 0 Then
-                For ix = 0 To _table.DataSet.Tables(delete_field).Rows.Count - 1
+            If _table.DataSet.Tables(delete_table_name).Rows.Count > 0 Then
+                For ix = 0 To _table.DataSet.Tables(delete_table_name).Rows.Count - 1
                     For ix2 = 0 To UBound(_keyField)
-                        pKeys(ix2) = _table.DataSet.Tables(delete_field).Rows(ix)(_keyField(ix2))
+                        pKeys(ix2) = _table.DataSet.Tables(delete_table_name).Rows(ix)(_keyField(ix2))
                     Next
                     rowOrg = _orgtable.Rows.Find(pKeys)
                     If Not rowOrg Is Nothing Then
@@ -246,7 +246,7 @@ Module JoinTableProc
                     End If
                 Next
                 ' Clearing the log keeps the next save from replaying these deletes.
-                _table.DataSet.Tables(delete_field).Clear()
+                _table.DataSet.Tables(delete_table_name).Clear()
             End If
         End If
 

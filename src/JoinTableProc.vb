@@ -86,7 +86,7 @@ Module JoinTableProc
                 rowJoin = _joinTable.Rows.Find(dtv0(ix)(_keyField))
             Else
                 ' The key becomes a quoted literal with its quotes doubled, so O'Neil gives
-                ' '"O''Neil'". "" & turns DBNull into an empty string.
+                ' 'O''Neil'. "" & turns DBNull into an empty string.
                 Dim r_cond As String = _rkeyField & " = '" & Replace("" & dtv0(ix)(_keyField), "'", "''") & "'"
                 If Trim(_rcond) <> "" Then
                     r_cond = r_cond & " AND " & _rcond

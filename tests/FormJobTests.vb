@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports Xunit
 
-' J1 to J3 through Form1 as the program runs it, each in its own folder holding copies of the data files.
+' The three jobs through Form1 as the program runs it, each in its own folder holding copies of the data files.
 Public Class FormJobTests
     Implements IDisposable
 
